@@ -75,19 +75,13 @@ Public Class PrecioTests
 
     <Fact>
     Public Sub ModificarPrecios_UpdatesThePriceRowAndWritesItsAuditRow()
-        NuevoPrecio(3)
-        Assert.True(New SentPrecio.Precio().Modificar_PRECIOS("3", "1", "1", "1", "2000", "1800", "2026-12-01", "2026-12-31", "1", "Central"))
-        Dim p = Consultar("SELECT PRECIOVENTA, PRECIOPROMOCION, VIGENCIADESDE, VIGENCIAHASTA FROM PRECIO WHERE CODSUCURSAL = 3").Rows(0)
-        Assert.Equal("2000|1800|2026-12-01|2026-12-31", String.Join("|", p.ItemArray))
+        Assert.Equal("2000|1800|2026-12-01|2026-12-31", ModificarPrecios(3, "2000", "1800"))
         Assert.Equal(1, Consultar("SELECT * FROM AUDITORIA WHERE MODIFICACION = 1 AND CLAVE = @0", "Sucursal = 3 Producto = 1 Lista = 1 ").Rows.Count)
     End Sub
 
     <Fact>
     Public Sub ModificarPrecios_PromotionZeroClearsBothDatesAndEmptyPriceIsZero()
-        NuevoPrecio(4)
-        Assert.True(New SentPrecio.Precio().Modificar_PRECIOS("4", "1", "1", "1", "", "0", "2026-12-01", "2026-12-31", "1", "Central"))
-        Dim p = Consultar("SELECT PRECIOVENTA, PRECIOPROMOCION, VIGENCIADESDE, VIGENCIAHASTA FROM PRECIO WHERE CODSUCURSAL = 4").Rows(0)
-        Assert.Equal("0|0||", String.Join("|", p.ItemArray))
+        Assert.Equal("0|0||", ModificarPrecios(4, "", "0"))
     End Sub
 
     <Fact>
@@ -127,10 +121,14 @@ Public Class PrecioTests
         Consultar("INSERT INTO PRODUCTOS (CODPRODUCTO, DESPRODUCTO, CODEMPRESA) VALUES (@0, 'Antes', 1)", codigo)
     End Sub
 
-    Private Sub NuevoPrecio(sucursal As Integer)
+    ''' <summary>Modificar_PRECIOS on a new dated price row of this branch; the prices and dates it leaves.</summary>
+    Private Function ModificarPrecios(sucursal As Integer, venta As String, promocion As String) As String
         Consultar("INSERT INTO PRECIO (CODSUCURSAL, CODPRODUCTO, CODEMPRESA, CODLISTA, PRECIOVENTA, VIGENCIADESDE, VIGENCIAHASTA) " &
                   "VALUES (@0, 1, 1, 1, 100, '2026-01-01', '2026-01-31')", sucursal)
-    End Sub
+        Assert.True(New SentPrecio.Precio().Modificar_PRECIOS(sucursal, "1", "1", "1", venta, promocion, "2026-12-01", "2026-12-31", "1", "Central"))
+        Dim p = Consultar("SELECT PRECIOVENTA, PRECIOPROMOCION, VIGENCIADESDE, VIGENCIAHASTA FROM PRECIO WHERE CODSUCURSAL = @0", sucursal)
+        Return String.Join("|", p.Rows(0).ItemArray)
+    End Function
 
     ''' <summary>A query of the test's own, on Precio's connection string, with the values as @0, @1, ...</summary>
     Private Function Consultar(sql As String, ParamArray valores() As Object) As DataTable
