@@ -274,7 +274,7 @@ Public Class Precio
                 cmd.ExecuteNonQuery()
             End If
             ' The audit values come from the arguments as given, not from the row as stored.
-            auditoria.InsertarTabla("Precio", "Codigo de Barra = " & codigoBarra & " Codigo Original = " & codigoOriginal & " ", "Codigo Familia = " & numFamilia & " Codigo Linea =  " & numLinea & "  Codigo Rubro =  " & numRubro & "  Descripcion =  " & desProducto & " ", 0, 1, 0, codUsuario, codEmpresa, cmd)
+            auditoria.InsertarTabla("Producto", "Codigo de Barra = " & codigoBarra & " Codigo Original = " & codigoOriginal & " ", "Codigo Familia = " & numFamilia & " Codigo Linea =  " & numLinea & "  Codigo Rubro =  " & numRubro & "  Descripcion =  " & desProducto & " ", 0, 1, 0, codUsuario, codEmpresa, cmd)
             myTrans.Commit()
             Return True
         Catch ex As Exception
@@ -288,6 +288,7 @@ Public Class Precio
             MsgBox(ex.ToString)
             Return False
         Finally
+            If file IsNot Nothing Then file.Close()
             cmd.Parameters.Clear()
             ser.Cerrar(sqlc)
         End Try
@@ -403,6 +404,7 @@ Public Class Precio
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
