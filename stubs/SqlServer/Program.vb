@@ -7,11 +7,11 @@ Module Program
 
     Sub Main(args As String())
         database = "Data Source=" & If(args.Length > 1, args(1), "sent.db")
-        Using db As New SqliteConnection(database), k = db.CreateCommand()
+        Using db As New SqliteConnection(database), command = db.CreateCommand()
             db.Open()
             For Each f In args.Skip(2)
-                k.CommandText = TSql(File.ReadAllText(f))
-                k.ExecuteNonQuery()
+                command.CommandText = TSql(File.ReadAllText(f))
+                command.ExecuteNonQuery()
             Next
         End Using
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, If(args.Length > 0, CInt(args(0)), 1433))
@@ -140,20 +140,20 @@ Module Program
 
     ''' <summary>The T-SQL forms the project uses, in SQLite's words.</summary>
     Function TSql(sql As String) As String
-        Dim i = RegularExpressions.RegexOptions.IgnoreCase
-        sql = RegularExpressions.Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "datetime('now','localtime')", i)
-        sql = RegularExpressions.Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", i)
-        sql = RegularExpressions.Regex.Replace(sql, "\bCONVERT\s*\(\s*VARCHAR\s*\(\s*\d+\s*\)\s*,\s*([^,]+?)\s*,\s*103\s*\)", "strftime('%d/%m/%Y', $1)", i)
+        Dim ignoreCase = RegularExpressions.RegexOptions.IgnoreCase
+        sql = RegularExpressions.Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "datetime('now','localtime')", ignoreCase)
+        sql = RegularExpressions.Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", ignoreCase)
+        sql = RegularExpressions.Regex.Replace(sql, "\bCONVERT\s*\(\s*VARCHAR\s*\(\s*\d+\s*\)\s*,\s*([^,]+?)\s*,\s*103\s*\)", "strftime('%d/%m/%Y', $1)", ignoreCase)
         Return RegularExpressions.Regex.Replace(sql, "(?<=')\s*\+|\+(?=\s*')", " || ")
     End Function
 
     ''' <summary>Runs a statement; its result sets, row count or error go to o, ended by DONE (batch) or DONEPROC (RPC).</summary>
     Sub Execute(db As SqliteConnection, sql As String, ps As List(Of SqliteParameter), o As BinaryWriter, doneToken As Byte)
         Try
-            Using k = db.CreateCommand()
-                k.CommandText = TSql(sql)
-                If ps IsNot Nothing Then k.Parameters.AddRange(ps)
-                Using rd = k.ExecuteReader()
+            Using command = db.CreateCommand()
+                command.CommandText = TSql(sql)
+                If ps IsNot Nothing Then command.Parameters.AddRange(ps)
+                Using rd = command.ExecuteReader()
                     Do
                         If rd.FieldCount > 0 Then WriteResult(rd, o, doneToken)
                     Loop While rd.NextResult()
@@ -185,8 +185,8 @@ Module Program
         End While
         o.Write(CByte(&H81)) : o.Write(CShort(rd.FieldCount))
         For i = 0 To rd.FieldCount - 1
-            Dim c = i, k = rows.Select(Function(v) Kind(v(c))).DefaultIfEmpty(-1).Max()
-            kinds(i) = If(k < 0, 3, k)
+            Dim c = i, widest = rows.Select(Function(v) Kind(v(c))).DefaultIfEmpty(-1).Max()
+            kinds(i) = If(widest < 0, 3, widest)
             o.Write(0) : o.Write(CShort(9)) ' user type; nullable
             Select Case kinds(i)
                 Case 0, 1 : o.Write(New Byte() {&H26, If(kinds(i) = 0, 4, 8)})
