@@ -1,5 +1,5 @@
 ''' <summary>
-''' Runs one job of SentPrecio.Precio: example.exe JOB [ARGUMENT ...], the arguments in the order of
+''' Runs one function of SentPrecio.Precio: example.exe FUNCTION [ARGUMENT ...], the arguments in the order of
 ''' that function's parameters. Prints the Boolean, or each row of the DataTable as column=value pairs.
 ''' </summary>
 Module Program

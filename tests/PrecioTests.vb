@@ -1,6 +1,6 @@
 Imports Xunit
 ''' <summary>
-''' The jobs of SentPrecio.Precio and the rules they rest on, against the SQL Server stand-in that
+''' The public functions of SentPrecio.Precio and the rules they rest on, against the SQL Server stand-in that
 ''' tests/run starts with sql/schema.sql and sql/ejemplo.sql. Each test writes rows of its own keys.
 ''' </summary>
 Public Class PrecioTests
